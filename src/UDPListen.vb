@@ -55,6 +55,19 @@ Public Class UDPListen
             StartHeartbeat()
 
             RemoteEndPoint3639 = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
+            ' The receive loop runs on a thread of its own, which keeps the program running
+            ' until a stop message or ShutdownXAP ends it.
+            Dim ReceiveThread As New Thread(AddressOf ReceiveLoop)
+            ReceiveThread.Start()
+            Return 3639
+        Catch ex As Exception
+            hsWritelogFile("xapmcsHub", "UDPListen Init " & ex.Message)
+            Return -1
+        End Try
+
+    End Function
+    Private Sub ReceiveLoop()
+        Try
             Dim iSize As Integer
             Dim source_ip As String
             Dim pos As Integer
@@ -73,13 +86,10 @@ Public Class UDPListen
             Winsock127 = Nothing
             Winsock3639.Close()
             Winsock3639 = Nothing
-            Return 1
         Catch ex As Exception
-            hsWritelogFile("xapmcsHub", "UDPListen Init " & ex.Message)
-            Return -1
+            hsWritelogFile("xapmcsHub", "UDPListen ReceiveLoop " & ex.Message)
         End Try
-
-    End Function
+    End Sub
     Public Sub ShutdownXAP()
         bShutdown = True
     End Sub

@@ -13,5 +13,15 @@ Module XapAppModule
     Public Const XAP_INI_MASTER_FILE As String = "branelorXap.ini"
     Public Const XAP_INI_MASTER_GROUP As String = "Interface"
     Public Const GENERAL_GROUP As String = "General"
+    ' Message data for SendXap: items separated by cMsgSep, each name cValueSep value; an item
+    ' that starts with cSection opens a new section named by the rest of it.
+    Public Const cMsgSep As String = Chr(0)
+    Public Const cValueSep As String = Chr(1)
+    Public Const cSection As String = Chr(2)
+
+    Sub Main()
+        Dim hub As New xAPHubMain
+        hub.Startup()
+    End Sub
 
 End Module
