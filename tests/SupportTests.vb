@@ -1,0 +1,47 @@
+Imports System.IO
+Imports Xunit
+
+Public Class SupportTests
+    <Theory>
+    <InlineData("[Interface]" & vbCrLf & "InterfaceAddress=127.0.0.1" & vbCrLf & "BroadcastAddress=127.255.255.255" & vbCrLf, "127.255.255.255")>
+    <InlineData("[Interface]" & vbLf & "InterfaceAddress=127.0.0.1" & vbLf & "BroadcastAddress=127.255.255.255", "127.255.255.255")>
+    <InlineData("[Interface]" & vbLf & "InterfaceAddress=127.0.0.1" & vbLf, "Default")>
+    Public Sub InitXapReadsTheSettingsFile(sSettings As String, sBroadcast As String)
+        Dim hub As New xAPHubMain
+        Dim sFile As String = Path.Combine(My.Application.Info.DirectoryPath, "Config", XAP_INI_MASTER_FILE)
+        Dim sShipped As String = File.ReadAllText(sFile)
+        Try
+            File.WriteAllText(sFile, sSettings)
+            InitXap()
+            Assert.Equal("127.0.0.1", gInterfaceAddress)
+            Assert.Equal(sBroadcast, gBroadcastAddress)
+        Finally
+            File.WriteAllText(sFile, sShipped)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TraceFileReadsBackItsLinesAndClears()
+        Dim sFile As String = Path.GetTempFileName()
+        Dim oTrace As New tsoNet(sFile)
+        Try
+            oTrace.Writeline("one")
+            oTrace.Writeline("two")
+            Assert.Equal("one" & vbCrLf & "two" & vbCrLf, oTrace.ReadAll())
+            oTrace.Clear()
+            Assert.Equal("", oTrace.ReadAll())
+        Finally
+            oTrace.Close()
+            File.Delete(sFile)
+        End Try
+    End Sub
+
+    <Theory>
+    <InlineData(0, "00")>
+    <InlineData(255, "FF")>
+    <InlineData(256, "")>
+    <InlineData(-1, "")>
+    Public Sub ToHexGivesTwoDigitsFrom0To255(iDec As Integer, sHex As String)
+        Assert.Equal(sHex, ToHex(CShort(iDec)))
+    End Sub
+End Class
