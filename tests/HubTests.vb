@@ -5,10 +5,9 @@ Public Class HubTests
 
     <Fact>
     Public Sub LocalAppsRegisterByHeartbeatAndGetEachOthersMessages()
-        Dim a As LocalApp = Register("acme.a.host")
-        Dim b As LocalApp = Register("acme.b.host:kitchen")
         ' A heartbeat reaches every app, its sender too.
-        Assert.Equal(b.HeartbeatText(60), a.Receive())
+        Dim a As LocalApp = Nothing, b As LocalApp = Nothing
+        RegisterTwo(a, b)
 
         a.Send(a.MessageText("", "n=1"))
         Assert.Equal(a.MessageText("", "n=1"), b.Receive())
@@ -28,9 +27,8 @@ Public Class HubTests
 
     <Fact>
     Public Sub SameMessageTwiceAtOnceIsForwardedOnce()
-        Dim a As LocalApp = Register("acme.a.host")
-        Dim b As LocalApp = Register("acme.b.host")
-        a.Receive()
+        Dim a As LocalApp = Nothing, b As LocalApp = Nothing
+        RegisterTwo(a, b)
         Dim iDuplicatesBefore As Integer = iDuplicates
 
         a.Send(a.MessageText("", "n=1"))
@@ -44,9 +42,8 @@ Public Class HubTests
     <InlineData("xap-header" & vbLf & "{" & vbLf & "class=test.message" & vbLf & "}" & vbLf)>
     <InlineData("xap-header" & vbLf & "{" & vbLf & "class=test.message" & vbLf & "source=nodot" & vbLf & "}" & vbLf)>
     Public Sub MessageWithoutGoodSourceIsCountedAndDropped(sMessage As String)
-        Dim a As LocalApp = Register("acme.a.host")
-        Dim b As LocalApp = Register("acme.b.host")
-        a.Receive()
+        Dim a As LocalApp = Nothing, b As LocalApp = Nothing
+        RegisterTwo(a, b)
         Dim iBadFormatBefore As Integer = iBadFormat
 
         a.Send(sMessage)
@@ -61,9 +58,8 @@ Public Class HubTests
     <InlineData("*.hub.>", True)>
     <InlineData("acme.lamp.kitchen", False)>
     Public Sub StatisticsAnswerRequestsTargetedAtTheHub(sTarget As String, bAnswered As Boolean)
-        Dim a As LocalApp = Register("acme.a.host")
-        Dim b As LocalApp = Register("acme.b.host")
-        a.Receive()
+        Dim a As LocalApp = Nothing, b As LocalApp = Nothing
+        RegisterTwo(a, b)
         Dim sRequest As String = a.MessageText(Replace(sTarget, "{host}", gThisComputer), "query=1")
 
         a.Send(sRequest)
@@ -81,7 +77,7 @@ Public Class HubTests
         Assert.True(IsNumeric(oMsg.GetItem("Hub.Counts", "Forwarded")))
         Dim i As Integer = 1
         For Each app In {a, b}
-            Assert.Equal(app.Source, oMsg.GetItem("Hub.Node." & i, "Node"))
+            Assert.Equal(Split(app.Source, ":")(0), oMsg.GetItem("Hub.Node." & i, "Node"))
             Assert.Equal("2", oMsg.GetItem("Hub.Node." & i, "Count"))
             Assert.Equal(CStr(app.Port), oMsg.GetItem("Hub.Node." & i, "Port"))
             i += 1
@@ -90,9 +86,8 @@ Public Class HubTests
 
     <Fact>
     Public Sub StopMessageEndsTheHub()
-        Dim a As LocalApp = Register("acme.a.host")
-        Dim b As LocalApp = Register("acme.b.host")
-        a.Receive()
+        Dim a As LocalApp = Nothing, b As LocalApp = Nothing
+        RegisterTwo(a, b)
 
         a.Send(a.MessageText("branelor.hub.*", "command=stop"))
         Assert.Equal(a.MessageText("branelor.hub.*", "command=stop"), b.Receive())
@@ -123,9 +118,8 @@ Public Class HubTests
 
     <Fact>
     Public Sub PauseUnPauseAndShutdownControlTheHub()
-        Dim a As LocalApp = Register("acme.a.host")
-        Dim b As LocalApp = Register("acme.b.host")
-        a.Receive()
+        Dim a As LocalApp = Nothing, b As LocalApp = Nothing
+        RegisterTwo(a, b)
 
         Hub.Pause()
         a.Send(a.MessageText("", "n=1"))

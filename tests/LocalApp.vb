@@ -15,7 +15,6 @@ Public Class LocalApp
 
     Public Sub New(sSource As String)
         Source = sSource
-        Client.Client.ReceiveTimeout = 2000
     End Sub
 
     Public ReadOnly Property Port As Integer
@@ -84,6 +83,13 @@ Public MustInherit Class HubTest
         Assert.Equal(app.HeartbeatText(iInterval), app.Receive())
         Return app
     End Function
+
+    ''' <summary>Registers two apps; the second's heartbeat reaches the first as well.</summary>
+    Protected Sub RegisterTwo(ByRef a As LocalApp, ByRef b As LocalApp)
+        a = Register("acme.a.host")
+        b = Register("acme.b.host:kitchen")
+        Assert.Equal(b.HeartbeatText(60), a.Receive())
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Hub.Alive Then Hub.Shutdown()
