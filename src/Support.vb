@@ -111,6 +111,8 @@ Public Class tsoNet
         ' FileShare.ReadWrite lets ReadAll and other processes open the same file while this
         ' stream stays open.
         oFileStream = New FileStream(sFile, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
+        ' Writing starts at the end, so lines already in the file are kept.
+        oFileStream.Seek(0, SeekOrigin.End)
     End Sub
 
     ' ===============================================================================
@@ -169,6 +171,7 @@ Public Class tsoNet
             iToRead = content.Length
             ascii = New ASCIIEncoding
             sContent = ascii.GetString(content)
+            f.Close()
             f = Nothing
 
             Return sContent

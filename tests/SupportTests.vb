@@ -21,13 +21,14 @@ Public Class SupportTests
     End Sub
 
     <Fact>
-    Public Sub TraceFileReadsBackItsLinesAndClears()
+    Public Sub TraceFileAddsLinesReadsThemBackAndClears()
         Dim sFile As String = Path.GetTempFileName()
+        File.WriteAllText(sFile, "zero" & vbCrLf)
         Dim oTrace As New tsoNet(sFile)
         Try
             oTrace.Writeline("one")
             oTrace.Writeline("two")
-            Assert.Equal("one" & vbCrLf & "two" & vbCrLf, oTrace.ReadAll())
+            Assert.Equal("zero" & vbCrLf & "one" & vbCrLf & "two" & vbCrLf, oTrace.ReadAll())
             oTrace.Clear()
             Assert.Equal("", oTrace.ReadAll())
         Finally
