@@ -207,7 +207,7 @@ Module xapGlobal
             gInterfaceAddress = GetIP(FindKey(allText, "InterfaceAddress"))
             gBroadcastAddress = FindKey(allText, "BroadcastAddress")
         Catch ex As Exception
-            hsWritelogFile(PLUGIN_NAME, "xAP New")
+            hsWritelogFile(PLUGIN_NAME, "xAP New " & ex.Message)
         End Try
     End Sub
 
