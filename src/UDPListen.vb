@@ -24,6 +24,8 @@ Public Class UDPListen
     Private sHBeat2 As String
     Private gIPAddress As IPAddress
     Private ipAddr127 As IPAddress = Nothing
+    ' The heartbeat timer's CheckStaleConnections runs on a pool thread beside the receive loop,
+    ' so each use of RouterCollection holds its lock.
     Private RouterCollection As New Dictionary(Of String, Router)(StringComparer.CurrentCultureIgnoreCase)
     Private iReceiveMesssagesCount As Long
     Private iProcessedMesssagesCount As Long
@@ -291,34 +293,38 @@ Public Class UDPListen
                     Exit Sub
                 End If
                 sTargetEndPoint = Mid(sMessage, posPort + 5, posEOL - (posPort + 5))
-                If RouterCollection.ContainsKey(sSendingEndpoint) Then
-                    With RouterCollection(sSendingEndpoint)
-                        .Port = sTargetEndPoint
-                        .IntervalMax = Val(sInterval) * 2.0F
-                        .Heartbeat()
-                    End With
-                Else
-                    Dim RouterEndPoint As New Router
-                    RouterEndPoint.Port = sTargetEndPoint
-                    RouterEndPoint.IntervalMax = Val(sInterval) * 2.0F
-                    RouterEndPoint.Heartbeat()
-                    RouterEndPoint.Key = sSendingEndpoint
-                    RouterCollection.Add(sSendingEndpoint, RouterEndPoint)
-                End If
+                SyncLock RouterCollection
+                    If RouterCollection.ContainsKey(sSendingEndpoint) Then
+                        With RouterCollection(sSendingEndpoint)
+                            .Port = sTargetEndPoint
+                            .IntervalMax = Val(sInterval) * 2.0F
+                            .Heartbeat()
+                        End With
+                    Else
+                        Dim RouterEndPoint As New Router
+                        RouterEndPoint.Port = sTargetEndPoint
+                        RouterEndPoint.IntervalMax = Val(sInterval) * 2.0F
+                        RouterEndPoint.Heartbeat()
+                        RouterEndPoint.Key = sSendingEndpoint
+                        RouterCollection.Add(sSendingEndpoint, RouterEndPoint)
+                    End If
+                End SyncLock
             End If
 
             Dim byt() As Byte
             byt = System.Text.Encoding.Default.GetBytes(sMessage)
             'Forward
-            For Each routes As KeyValuePair(Of String, Router) In RouterCollection
-                With routes.Value
-                    If bHeartbeat OrElse .Key <> sSendingEndpoint Then
-                        .CountMessage()
-                        xapGlobal.oXAP.Forward(.Port, byt)
-                        xapGlobal.iForwarded = xapGlobal.iForwarded + 1
-                    End If
-                End With
-            Next
+            SyncLock RouterCollection
+                For Each routes As KeyValuePair(Of String, Router) In RouterCollection
+                    With routes.Value
+                        If bHeartbeat OrElse .Key <> sSendingEndpoint Then
+                            .CountMessage()
+                            xapGlobal.oXAP.Forward(.Port, byt)
+                            xapGlobal.iForwarded = xapGlobal.iForwarded + 1
+                        End If
+                    End With
+                Next
+            End SyncLock
 
             Dim sMsgs() As String
             If posTarget > 0 Then
@@ -364,10 +370,12 @@ Public Class UDPListen
         sStat = "Received" & cValueSep & CStr(iReceived) & cMsgSep & "Forwarded" & cValueSep & CStr(iForwarded) & _
             cMsgSep & "BadFormat" & cValueSep & CStr(iBadFormat) & cMsgSep & "Duplicates" & cValueSep & CStr(iDuplicates)
 
-        For Each routes As KeyValuePair(Of String, Router) In RouterCollection
-            Strs = Strs & cMsgSep & cSection & "Hub.Node." & i & cMsgSep & "Node" & cValueSep & routes.Key & cMsgSep & "Count" & cValueSep & CStr(routes.Value.Count) & cMsgSep & "Port" & cValueSep & routes.Value.Port
-            i = i + 1
-        Next
+        SyncLock RouterCollection
+            For Each routes As KeyValuePair(Of String, Router) In RouterCollection
+                Strs = Strs & cMsgSep & cSection & "Hub.Node." & i & cMsgSep & "Node" & cValueSep & routes.Key & cMsgSep & "Count" & cValueSep & CStr(routes.Value.Count) & cMsgSep & "Port" & cValueSep & routes.Value.Port
+                i = i + 1
+            Next
+        End SyncLock
 
         SendXap("", "Hub.Statistics", "Hub.Counts", sStat & Strs)
 
@@ -568,22 +576,24 @@ Public Class UDPListen
         Dim bFound As Boolean = True
         Dim sKey As String = ""
         Try
-            Do While bFound AndAlso RouterCollection.Count > 0
-                For Each routes As KeyValuePair(Of String, Router) In RouterCollection
-                    bFound = False
-                    sKey = ""
-                    With routes.Value
-                        If .Expired Then
-                            sKey = routes.Key
-                            bFound = True
-                            Exit For
-                        End If
-                    End With
-                Next
-                If sKey <> "" Then
-                    RouterCollection.Remove(sKey)
-                End If
-            Loop
+            SyncLock RouterCollection
+                Do While bFound AndAlso RouterCollection.Count > 0
+                    For Each routes As KeyValuePair(Of String, Router) In RouterCollection
+                        bFound = False
+                        sKey = ""
+                        With routes.Value
+                            If .Expired Then
+                                sKey = routes.Key
+                                bFound = True
+                                Exit For
+                            End If
+                        End With
+                    Next
+                    If sKey <> "" Then
+                        RouterCollection.Remove(sKey)
+                    End If
+                Loop
+            End SyncLock
         Catch ex As Exception
             hsWritelogFile("xapmcsHub", "CheckStaleConnections " & ex.Message)
         End Try
