@@ -148,7 +148,7 @@ Public Class UDPListen
             Dim ep1 As New IPEndPoint(IPAddress.Any, 0)
             Winsock3639.Bind(ep)
         Catch ex As Exception
-            hsWritelogFile("xapmcsHub", "Setup3639")
+            hsWritelogFile("xapmcsHub", "Setup3639 " & ex.Message)
         End Try
     End Sub
 
