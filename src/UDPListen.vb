@@ -334,20 +334,20 @@ Public Class UDPListen
                 If sMsgs(1) = "hub" AndAlso (sMsgs(0) = "*" Or sMsgs(0) = "branelor") Then
                     If Left(sMsgs(2), 1) = "*" Then
                         ReportStatistics()
-                        If InStr(sMessage, "stop", CompareMethod.Text) Then
+                        If InStr(sMessage, "=stop" & vbLf, CompareMethod.Text) Then
                             Console.WriteLine("xAP Hub exiting")
                             ShutdownXAP()
                         End If
                     Else
                         If Left(sMsgs(2), gThisComputer.Length) = gThisComputer.ToLower Then
                             ReportStatistics()
-                            If InStr(sMessage, "stop", CompareMethod.Text) Then
+                            If InStr(sMessage, "=stop" & vbLf, CompareMethod.Text) Then
                                 Console.WriteLine("xAP Hub exiting")
                                 ShutdownXAP()
                             End If
                         ElseIf Left(sMsgs(2), 1) = ">" Then
                             ReportStatistics()
-                            If InStr(sMessage, "stop", CompareMethod.Text) Then
+                            If InStr(sMessage, "=stop" & vbLf, CompareMethod.Text) Then
                                 Console.WriteLine("xAP Hub exiting")
                                 ShutdownXAP()
                             End If

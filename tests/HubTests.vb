@@ -89,6 +89,10 @@ Public Class HubTests
         Dim a As LocalApp = Nothing, b As LocalApp = Nothing
         RegisterTwo(a, b)
 
+        ' A request whose text only holds the word stop is answered and the hub goes on.
+        a.Send(a.MessageText("branelor.hub.*", "text=nonstop"))
+        Assert.Equal(a.MessageText("branelor.hub.*", "text=nonstop"), b.Receive())
+        Assert.Contains("class=Hub.Statistics", b.Receive())
         a.Send(a.MessageText("branelor.hub.*", "command=stop"))
         Assert.Equal(a.MessageText("branelor.hub.*", "command=stop"), b.Receive())
         a.Send(a.MessageText("", "n=1"))
