@@ -511,14 +511,15 @@ Public Class UDPListen
     Private Sub SendToSocket(ByVal sFormattedMessage As String)
         If sFormattedMessage.Length = 0 Then Exit Sub
         Dim byt() As Byte
-        Dim hostEntry As IPHostEntry
+        Dim hostAddresses() As IPAddress
         Dim ep As IPEndPoint
         Try
             With Winsock3639
                 byt = System.Text.Encoding.ASCII.GetBytes(sFormattedMessage)
                 ep = Nothing
-                hostEntry = Dns.GetHostEntry(sHost)
-                ep = New IPEndPoint(hostEntry.AddressList(0), 3639)
+                ' An address is taken as it is, with no reverse lookup that a broadcast address would fail.
+                hostAddresses = Dns.GetHostAddresses(sHost)
+                ep = New IPEndPoint(hostAddresses(0), 3639)
                 .SendTo(byt, 0, byt.Length, SocketFlags.None, ep)
             End With
         Catch ex As Exception

@@ -85,6 +85,22 @@ Public Class HubTests
     End Sub
 
     <Fact>
+    Public Sub StatisticsGoToABroadcastAddressWithoutAHostName()
+        Dispose()
+        Dim sFile As String = IO.Path.Combine(My.Application.Info.DirectoryPath, "Config", XAP_INI_MASTER_FILE)
+        Dim sShipped As String = IO.File.ReadAllText(sFile)
+        Try
+            IO.File.WriteAllText(sFile, Replace(sShipped, "BroadcastAddress=127.0.0.1", "BroadcastAddress=127.255.255.255"))
+            Hub.Startup()
+        Finally
+            IO.File.WriteAllText(sFile, sShipped)
+        End Try
+        Dim a As LocalApp = Register("acme.a.host")
+        a.Send(a.MessageText("branelor.hub.*", "query=1"))
+        Assert.Contains("class=Hub.Statistics", a.Receive())
+    End Sub
+
+    <Fact>
     Public Sub StopMessageEndsTheHub()
         Dim a As LocalApp = Nothing, b As LocalApp = Nothing
         RegisterTwo(a, b)
