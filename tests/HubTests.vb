@@ -87,14 +87,7 @@ Public Class HubTests
     <Fact>
     Public Sub StatisticsGoToABroadcastAddressWithoutAHostName()
         Dispose()
-        Dim sFile As String = IO.Path.Combine(My.Application.Info.DirectoryPath, "Config", XAP_INI_MASTER_FILE)
-        Dim sShipped As String = IO.File.ReadAllText(sFile)
-        Try
-            IO.File.WriteAllText(sFile, Replace(sShipped, "BroadcastAddress=127.0.0.1", "BroadcastAddress=127.255.255.255"))
-            Hub.Startup()
-        Finally
-            IO.File.WriteAllText(sFile, sShipped)
-        End Try
+        WithSettings("[Interface]" & vbLf & "InterfaceAddress=127.0.0.1" & vbLf & "BroadcastAddress=127.255.255.255", AddressOf Hub.Startup)
         Dim a As LocalApp = Register("acme.a.host")
         a.Send(a.MessageText("branelor.hub.*", "query=1"))
         Assert.Contains("class=Hub.Statistics", a.Receive())

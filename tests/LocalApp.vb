@@ -112,3 +112,17 @@ Public MustInherit Class HubTest
         Next
     End Sub
 End Class
+
+Public Module ShippedSettings
+    ''' <summary>Runs run with sSettings in the settings file beside the hub, then puts the shipped file back.</summary>
+    Public Sub WithSettings(sSettings As String, run As Action)
+        Dim sFile As String = IO.Path.Combine(My.Application.Info.DirectoryPath, "Config", XAP_INI_MASTER_FILE)
+        Dim sShipped As String = IO.File.ReadAllText(sFile)
+        Try
+            IO.File.WriteAllText(sFile, sSettings)
+            run()
+        Finally
+            IO.File.WriteAllText(sFile, sShipped)
+        End Try
+    End Sub
+End Module

@@ -8,16 +8,9 @@ Public Class SupportTests
     <InlineData("[Interface]" & vbLf & "InterfaceAddress=127.0.0.1" & vbLf, "Default")>
     Public Sub InitXapReadsTheSettingsFile(sSettings As String, sBroadcast As String)
         Dim hub As New xAPHubMain
-        Dim sFile As String = Path.Combine(My.Application.Info.DirectoryPath, "Config", XAP_INI_MASTER_FILE)
-        Dim sShipped As String = File.ReadAllText(sFile)
-        Try
-            File.WriteAllText(sFile, sSettings)
-            InitXap()
-            Assert.Equal("127.0.0.1", gInterfaceAddress)
-            Assert.Equal(sBroadcast, gBroadcastAddress)
-        Finally
-            File.WriteAllText(sFile, sShipped)
-        End Try
+        WithSettings(sSettings, AddressOf InitXap)
+        Assert.Equal("127.0.0.1", gInterfaceAddress)
+        Assert.Equal(sBroadcast, gBroadcastAddress)
     End Sub
 
     <Fact>
