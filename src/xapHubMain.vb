@@ -114,9 +114,9 @@ Module xapGlobal
         arg2 = ""
         hsWritelogFile(s1, s2)
         If s1 <> PLUGIN_DEBUG Then
-            ' Fields are name Chr(1) value pairs separated by Chr(0). Before the hub is ready this
-            ' event is queued, not lost.
-            SendXap("", "Homeseer.Event", "Event.Log", "Time" & Chr(1) & Now & Chr(0) & "Type" & Chr(1) & s1 & Chr(0) & "Data" & Chr(1) & s2 & arg2)
+            ' Fields are name cValueSep value pairs separated by cMsgSep. Before the hub is ready
+            ' this event is queued, not lost.
+            SendXap("", "Homeseer.Event", "Event.Log", "Time" & cValueSep & Now & cMsgSep & "Type" & cValueSep & s1 & cMsgSep & "Data" & cValueSep & s2 & arg2)
         End If
     End Sub
 
