@@ -145,7 +145,6 @@ Public Class UDPListen
                 ep = New IPEndPoint(gIPAddress, 3639)
             End If
 
-            Dim ep1 As New IPEndPoint(IPAddress.Any, 0)
             Winsock3639.Bind(ep)
         Catch ex As Exception
             hsWritelogFile("xapmcsHub", "Setup3639 " & ex.Message)
@@ -161,8 +160,7 @@ Public Class UDPListen
             SendingSocket127 = New IPEndPoint(IPAddress.Loopback, 0)
             Winsock127.Bind(SendingSocket127)
 
-            Dim e As System.Net.IPEndPoint = DirectCast(Winsock127.LocalEndPoint, System.Net.IPEndPoint)
-            iPort127 = e.Port
+            iPort127 = DirectCast(Winsock127.LocalEndPoint, IPEndPoint).Port
 
             sHBeat2 = vbLf & "port=" & iPort127 & vbLf & "}" & vbLf
         Catch ex As Exception

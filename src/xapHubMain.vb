@@ -30,7 +30,6 @@ Module xapGlobal
 
     Private Function GetIP(ByVal sInterfaceAddress As String) As String
         Dim ipHostInfo As Net.IPHostEntry
-        Dim ipAddress() As Net.IPAddress
         Dim IPAddr As Net.IPAddress
         Dim sComputer, s As String
 
@@ -38,7 +37,6 @@ Module xapGlobal
             sComputer = Net.Dns.GetHostName()
             hsWritelogFile(PLUGIN_NAME, "Specified IP=" & sInterfaceAddress & ", Host=" & sComputer)
             ipHostInfo = Net.Dns.GetHostEntry(sComputer)
-            ipAddress = ipHostInfo.AddressList
             'Try for match
             For Each IPAddr In ipHostInfo.AddressList
                 s = IPAddr.ToString
@@ -109,22 +107,17 @@ Module xapGlobal
     End Sub
 
     Public Sub hsWritelog(ByRef s1 As String, ByRef s2 As String)
-        Dim arg2 As String
-
-        arg2 = ""
         hsWritelogFile(s1, s2)
         If s1 <> PLUGIN_DEBUG Then
             ' Fields are name cValueSep value pairs separated by cMsgSep. Before the hub is ready
             ' this event is queued, not lost.
-            SendXap("", "Homeseer.Event", "Event.Log", "Time" & cValueSep & Now & cMsgSep & "Type" & cValueSep & s1 & cMsgSep & "Data" & cValueSep & s2 & arg2)
+            SendXap("", "Homeseer.Event", "Event.Log", "Time" & cValueSep & Now & cMsgSep & "Type" & cValueSep & s1 & cMsgSep & "Data" & cValueSep & s2)
         End If
     End Sub
 
     Public Sub hsWritelogFile(ByRef sName As String, ByRef sName2 As String)
         Dim s As String
-        Dim arg0 As String
-        arg0 = ""
-        s = Now & " | " & sName & " " & sName2 & " " & arg0
+        s = Now & " | " & sName & " " & sName2 & " "
 
         TraceMessage(s)
     End Sub
