@@ -56,7 +56,7 @@ Public Class UDPListen
             'Heartbeat, etc 
             StartHeartbeat()
 
-            RemoteEndPoint3639 = CType(New IPEndPoint(IPAddress.Any, 0), EndPoint)
+            RemoteEndPoint3639 = New IPEndPoint(IPAddress.Any, 0)
             ' The receive loop runs on a thread of its own, which keeps the program running
             ' until a stop message or ShutdownXAP ends it.
             Dim ReceiveThread As New Thread(AddressOf ReceiveLoop)
@@ -177,7 +177,7 @@ Public Class UDPListen
         local = Dns.GetHostEntry(Dns.GetHostName())
         ReDim asLocal(local.AddressList.Length - 1)
         For i = 0 To local.AddressList.Length - 1
-            asLocal(i) = CType(local.AddressList.GetValue(i), IPAddress).ToString
+            asLocal(i) = local.AddressList(i).ToString
         Next
 
         LocalIP = asLocal

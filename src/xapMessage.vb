@@ -135,11 +135,11 @@ Public Class XapMessage
                     bullseye = UBound(sM2) = max
                 End If
                 For i = 0 To max 'Ignore inst
-                    If sM1(CInt(i)) = ">" Or sM2(CInt(i)) = ">" Then
+                    If sM1(i) = ">" Or sM2(i) = ">" Then
                         CompareAddress = True
                         Exit Function
                     End If
-                    If sM1(CInt(i)) <> "*" And sM2(CInt(i)) <> "*" And sM1(CInt(i)) <> sM2(CInt(i)) Then
+                    If sM1(i) <> "*" And sM2(i) <> "*" And sM1(i) <> sM2(i) Then
                         CompareAddress = False
                         Exit Function
                     End If
@@ -182,18 +182,18 @@ Public Class XapMessage
                 ' closing brace opens the first one, and the last closing brace opens one named by
                 ' whatever follows, usually "". If nothing follows, the index runs past the end
                 ' and parsing stops in the handler.
-                If sM(CInt(i)) = "}" Then 'New section
+                If sM(i) = "}" Then 'New section
                     col = CShort(col + 1)
                     i = CShort(i + 1)
                     ' A repeated section name or item key throws, here or below, and the rest of
                     ' the message is skipped. A second FromXap on the same instance restarts
                     ' numbering while the old names remain.
-                    SectionNameDictionary.Add(LCase(sM(CInt(i))), CStr(col))
+                    SectionNameDictionary.Add(LCase(sM(i)), CStr(col))
                     ReDim Preserve SectionCollection(col)
                     SectionCollection(col) = New Collection
                     bReceivedMessage = True
                 Else 'Add to collection
-                    Dim s As String = sM(CInt(i))
+                    Dim s As String = sM(i)
                     j = CShort(InStr(s, "="))
                     ' Header keys are trimmed and lowercased. Unknown ones are ignored and missing
                     ' ones stay "Unknown". Lines without "=" are skipped throughout, including
@@ -201,8 +201,8 @@ Public Class XapMessage
                     If col < 0 Then 'Just the header
                         If j > 0 Then
                             Dim key, value As String
-                            key = LCase(Trim(Left(s, CInt(j - 1))))
-                            value = Trim(Mid(s, CInt(j + 1)))
+                            key = LCase(Trim(Left(s, j - 1)))
+                            value = Trim(Mid(s, j + 1))
                             If key = "uid" Then
                                 sMsgUID = value
                             ElseIf key = "class" Then
@@ -216,7 +216,7 @@ Public Class XapMessage
                     Else
                         If j > 0 Then
                             Dim key, value As String
-                            key = LCase(Trim(Left(s, CInt(j - 1))))
+                            key = LCase(Trim(Left(s, j - 1)))
                             ' The whole line is stored and split again in GetItem, so the value
                             ' keeps its spaces: "text = hi" is read back as " hi".
                             value = s
@@ -313,7 +313,7 @@ Public Class XapMessage
     Default Public ReadOnly Property msgCollection(ByVal Index As Short) As Collection
         Get
             Try
-                msgCollection = CType(SectionCollection(Index), Collection)
+                msgCollection = SectionCollection(Index)
             Catch ex As Exception
                 msgCollection = Nothing
             End Try
